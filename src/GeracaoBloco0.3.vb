@@ -75,7 +75,7 @@ Partial Public Class GeracaoBloco0
         Dim _ComandoSQL As New StringBuilder
 
         _ComandoSQL.AppendLine("SELECT TBL_ENTIDADES.CD_ENTIDADE, TBL_ENTIDADES.DS_ENTIDADE, TBL_ENDERECO_PAIS.CD_PAIS_BACEN, TBL_ENTIDADES.NR_CPFCNPJ, TBL_ENTIDADES.NR_IE, ")
-        _ComandoSQL.AppendLine("TBL_ENTIDADES.NR_CPFCNPJ, TBL_ENDERECO_CIDADES.CD_RAIS, TBL_ENTIDADES.NR_IE_SUFRAMA, TBL_ENTIDADES.DS_ENDERECO, TBL_ENTIDADES.NR_NUMERO,")
+        _ComandoSQL.AppendLine("TBL_ENTIDADES.NR_IE_PRODUTOR_RURAL, TBL_ENDERECO_CIDADES.CD_RAIS, TBL_ENTIDADES.NR_IE_SUFRAMA, TBL_ENTIDADES.DS_ENDERECO, TBL_ENTIDADES.NR_NUMERO,")
         _ComandoSQL.AppendLine("TBL_ENTIDADES.DS_COMPLEMENTO, TBL_ENTIDADES.DS_BAIRRO")
 
         _ComandoSQL.AppendLine("FROM TBL_EMPRESAS_FILIAIS_SERIE_NOTAS WITH (NOLOCK) INNER JOIN ")
@@ -111,13 +111,12 @@ Partial Public Class GeracaoBloco0
     End Function
 
     Private Sub GerarRegistros0175(logs As List(Of ParticipanteBloco175Log))
-        ' This builder is local, so it shadows the class-level TextSped of the same name.
-        Dim TextSped As New System.Text.StringBuilder
         For Each _log In logs
             ' Changes whose old state registration was "ISENTO" write no 0175 line.
             If _log.NomeCampo = "txt_IE" AndAlso _log.ValorAnterior = "ISENTO" Then
                 Continue For
             Else
+                TextSped.Append("|")
                 TextSped.Append("0175")
                 TextSped.Append("|")
                 TextSped.Append(Format(_log.DataLog, "ddMMyyyy")) 'DATA DA ALTERAÇÃO.
@@ -157,9 +156,9 @@ Partial Public Class GeracaoBloco0
                 End If
                 TextSped.Append("|")
                 TextSped.AppendLine()
+                _TotalLinhasRegistro0175 += 1
             End If
         Next
-        _TotalLinhasRegistro0175 += logs.Count
     End Sub
 
 End Class

@@ -21,7 +21,7 @@ Partial Public Class GeracaoBloco0
 
         Dim sqlPesquisa As New StringBuilder
 
-        sqlPesquisa.AppendLine("SELECT CD_CHAVE_TABELA as CodigoEntidade, ")
+        sqlPesquisa.AppendLine("SELECT CD_CHAVE_TABELA as CdEntidade, ")
         sqlPesquisa.AppendLine("       DS_CAMPO as NomeCampo, ")
         sqlPesquisa.AppendLine("	   MAX(DS_DADOS_ANTERIORES) AS ValorAnterior, ")
         sqlPesquisa.AppendLine("	   MAX(DS_DADOS_ATUAIS) AS valorAtual, ")
