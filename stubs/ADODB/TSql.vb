@@ -12,6 +12,9 @@ Public Module TSql
         Const Opcoes = RegexOptions.IgnoreCase
         texto = Regex.Replace(texto, "\bdbo\.", "", Opcoes)
         texto = Regex.Replace(texto, "\bWITH\s*\(\s*NOLOCK\s*\)", "", Opcoes)
+        ' MariaDB takes names of at most 64 characters: the schema names the longer views with a
+        ' shorter prefix.
+        texto = Regex.Replace(texto, "\bSEL_EXPORTA_SPED_FISCAL_(\w{41,})\b", "SEL_SPED_$1", Opcoes)
         texto = Regex.Replace(texto, "\bISNULL\s*\(", "IFNULL(", Opcoes)
         texto = Regex.Replace(texto, "\bGETDATE\s*\(\s*\)", "NOW()", Opcoes)
         texto = Regex.Replace(texto, "\bCONVERT\s*\(\s*(DATE|DATETIME)\s*,\s*([^,()]+?)\s*,\s*102\s*\)", "CAST($2 AS $1)", Opcoes)
