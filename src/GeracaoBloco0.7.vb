@@ -11,7 +11,7 @@ Partial Public Class GeracaoBloco0
     Private Function SqlItensPeriodo(colunas As String, filtro As String, blocoK As Boolean, pdv As Boolean) As String
         Dim fontes As New List(Of String) From {"NOTAS_FATURAMENTO_ITENS", "PDV_ITENS", "PDV_ITENS_MODELO_65"}
         If Not pdv Then fontes.AddRange({"NOTAS_FATURAMENTO_1105", "OUTRAS_NOTAS_1105", "NOTAS_EMITIDAS_ITENS", "NOTAS_COMPRAS_ENTRADAS_ITENS"})
-        If blocoK AndAlso Not pdv Then fontes.AddRange({"K230_REG0200", "K235_REG0200", "K250_REG0200", "K255_REG0200"})
+        If blocoK AndAlso Not pdv Then fontes.AddRange({"ORDEM_PRODUCAO_REG0200", "K230_REG0200", "K235_REG0200", "K250_REG0200", "K255_REG0200"})
         Return String.Join(" UNION ", fontes.Select(Function(f) String.Format("SELECT {0} FROM DBO.SEL_EXPORTA_SPED_FISCAL_{1} WHERE ({2})", colunas, f, filtro)))
     End Function
 
