@@ -1,0 +1,80 @@
+<Collection("Banco")>
+Public Class Bloco0Tests
+
+    Public Sub New()
+        Banco.Executar(File.ReadAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "dados", "bloco0.sql")))
+        Variaveis.X_PDV = False
+    End Sub
+
+    ''' <summary>Runs the bloco0 mode of the start and returns the lines of the file it writes.</summary>
+    Private Function Gerar(inicio As String, fim As String, ParamArray extras As String()) As String()
+        Dim arquivo = Path.GetTempFileName()
+        Programa.ExportarBloco0({"bloco0", "1", "1", inicio, fim, arquivo}.Concat(extras).ToArray)
+        Return File.ReadAllLines(arquivo, Text.Encoding.GetEncoding("ISO-8859-1"))
+    End Function
+
+    Private Shared Function Registros(linhas As String()) As String
+        Return String.Join(" ", linhas.Select(Function(l) l.Split("|"c)(1)))
+    End Function
+
+    <Fact>
+    Public Sub Gera_o_bloco_0_inteiro_do_periodo_com_o_inventario()
+        Dim linhas = Gerar("01/01/2024", "31/01/2024", "31/12/2023")
+        Assert.Equal("0000 0001 0002 0005 0100 0150 0175 0150 0150 0150 0190 0190 0190 0190 0200 0205 0200 0220 0200 0200 0400 0450 0460 0990", Registros(linhas))
+        Assert.Equal("|0000|018|0|01012024|31012024|METALURGICA EXEMPLO LTDA|11222333000181||SC|255555555|4205407|12345||A|0|", linhas(0))
+        Assert.Equal("|0990|" & linhas.Length & "|", linhas.Last)
+        ' Each 0175 follows the 0150 of its participant; an old IE "ISENTO" writes none.
+        Assert.StartsWith("|0150|10|JOSE DA SILVA  COMERCIO|1058|12345678000190|||", linhas(5))
+        Assert.Equal("|0175|08012024|03|JOSE DA SILVA|", linhas(6))
+        ' An exempt CT-e OS recipient is written with its rural producer registration.
+        Assert.StartsWith("|0150|12|TRANSPORTADORA RURAL|1058|98765432000110||112223|", linhas(8))
+        Assert.Equal({"|0190|CX|CAIXA|", "|0190|KG|QUILOGRAMA|", "|0190|PC|PECA|", "|0190|UN|UNIDADE|"}, linhas.Skip(10).Take(4))
+        Assert.Equal("|0200|100|PARAFUSO M6|||UN|00|73181500||73||17,00|0100100|", linhas(14))
+        Assert.Equal("|0205|PARAFUSO ANTIGO|05012024|05012024|7890000000000|", linhas(15))
+        Assert.Equal("|0200|101|ARRUELA LISA|7891234567895||CX|00|73182200||07||17,00||", linhas(16))
+        Assert.Equal("|0220|UN|12,000000|7890000000017|", linhas(17))
+        ' The inventory adds the item in stock on the inventory date that the period did not list.
+        Assert.Equal("|0200|103|TINTA BRANCA|||PC|00|32091000||99||17,00||", linhas(19))
+        Assert.Equal({"|0400|5102|VENDA DE MERCADORIA|", "|0450|1|DOCUMENTO EMITIDO POR ME|", "|0460|1|OBSERVACAO FISCAL|"}, linhas.Skip(20).Take(3))
+    End Sub
+
+    <Fact>
+    Public Sub Sem_inventario_nem_configuracao()
+        Assert.DoesNotContain(Gerar("01/01/2024", "31/01/2024"), Function(l) l.StartsWith("|0200|103|"))
+        Banco.Executar("DELETE FROM TBL_EMPRESAS_FILIAIS_CONFIGURACOES_SPED")
+        Assert.Empty(Gerar("01/01/2024", "31/01/2024"))
+    End Sub
+
+    <Fact>
+    Public Sub Versao_do_leiaute_pelo_ano_e_em_2012_pelo_mes_final()
+        Assert.Equal("005", Gerar("01/06/2012", "30/06/2012")(0).Split("|"c)(2))
+        Assert.Equal("006", Gerar("01/07/2012", "31/07/2012")(0).Split("|"c)(2))
+        Assert.Equal("016", Gerar("01/01/2022", "31/01/2022")(0).Split("|"c)(2))
+    End Sub
+
+    <Fact>
+    Public Sub Codigo_do_item_pelo_codigo_nfce_pela_identificacao_ou_pelo_material()
+        Banco.Executar("UPDATE TBL_EMPRESAS_FILIAIS_CONFIGURACOES_SPED SET X_BLOCO_K = 0",
+                       "UPDATE SEL_EXPORTA_SPED_FISCAL_NOTAS_FATURAMENTO_ITENS SET DS_CODIGO_NFCE = 'NFCE-6' WHERE CD_MATERIAL = 100")
+        Assert.Equal({"|0200|NFCE-6|", "|0200|101|"}, Gerar("01/01/2024", "31/01/2024").Where(Function(l) l.StartsWith("|0200|")).Select(Function(l) l.Substring(0, l.IndexOf("|", 6) + 1)))
+        Banco.Executar("UPDATE TBL_EMPRESAS SET NR_CODIGO_PRODUTO_NFE = 1")
+        Assert.Equal({"|0200|NFCE-6|", "|0200|ARR-1|"}, Gerar("01/01/2024", "31/01/2024").Where(Function(l) l.StartsWith("|0200|")).Select(Function(l) l.Substring(0, l.IndexOf("|", 6) + 1)))
+    End Sub
+
+    <Fact>
+    Public Sub Antes_de_2023_com_bloco_K_escreve_0210_e_antes_do_leiaute_016_o_0220_sem_codigo_de_barras()
+        Banco.Executar("UPDATE SEL_EXPORTA_SPED_FISCAL_NOTAS_FATURAMENTO_ITENS SET DT_EMISSAO = DATE_SUB(DT_EMISSAO, INTERVAL 3 YEAR)",
+                       "UPDATE SEL_EXPORTA_SPED_FISCAL_ORDEM_PRODUCAO_REG0200 SET DT_EMISSAO = DATE_SUB(DT_EMISSAO, INTERVAL 3 YEAR)")
+        Dim linhas = Gerar("01/01/2021", "31/01/2021")
+        Assert.Contains("|0220|UN|12,000000|", linhas)
+        Assert.Equal("|0210|103|2,500000|1,250|", linhas(Array.IndexOf(linhas, linhas.First(Function(l) l.StartsWith("|0200|102|"))) + 1))
+        Assert.Equal("|0990|" & linhas.Length & "|", linhas.Last)
+    End Sub
+
+    <Fact>
+    Public Sub Com_X_PDV_le_so_as_notas_faturadas_e_o_PDV()
+        Variaveis.X_PDV = True
+        Dim linhas = Gerar("01/01/2024", "31/01/2024")
+        Assert.Equal("0000 0001 0002 0005 0100 0150 0175 0150 0150 0190 0190 0200 0200 0220 0400 0450 0460 0990", Registros(linhas))
+    End Sub
+End Class
