@@ -74,8 +74,14 @@ Namespace Global.Mivorio.Empresarial.Utilitarios
             Ds_Dateformat = If(retornarValorConsulta(Of Integer)("SELECT ISDATE('31/12/2000')", 0, False) = 1, "dmy", "mdy")
         End Sub
 
-        Private Function Controles(ByVal pai As Control) As IEnumerable(Of Control)
-            Return pai.Controls.Cast(Of Control).SelectMany(Function(c) {c}.Concat(Controles(c)))
+        ''' <summary>
+        ''' Every control under pai, listed whole before the ErrorProvider is asked about any: under
+        ''' Mono ErrorProvider.GetError puts a hidden ErrorWindow beside each control it is asked
+        ''' about, so a lazy walk would reach the windows it adds and never end. Those windows are
+        ''' left out.
+        ''' </summary>
+        Private Function Controles(ByVal pai As Control) As List(Of Control)
+            Return pai.Controls.Cast(Of Control).Where(Function(c) c.GetType.Name <> "ErrorWindow").SelectMany(Function(c) {c}.Concat(Controles(c))).ToList
         End Function
 
         Public Function Verifica_ErrorProvider(ByVal formulario As Form, ByVal ep As ErrorProvider) As Boolean
