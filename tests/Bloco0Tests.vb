@@ -46,6 +46,16 @@ Public Class Bloco0Tests
     End Sub
 
     <Fact>
+    Public Sub Data_invalida_na_linha_de_comando_mostra_a_mensagem_e_nada_escreve()
+        Dim arquivo = Path.Combine(Path.GetTempPath, Guid.NewGuid.ToString("N"))
+        Using caixas As New Caixas
+            Programa.ExportarBloco0({"bloco0", "1", "1", "31/02/2024", "31/03/2024", arquivo})
+            Assert.Single(caixas.Mensagens, Function(m) m.Contains(": Parâmetros inválidos."))
+        End Using
+        Assert.False(File.Exists(arquivo))
+    End Sub
+
+    <Fact>
     Public Sub Versao_do_leiaute_pelo_ano_e_em_2012_pelo_mes_final()
         Assert.Equal("005", Gerar("01/06/2012", "30/06/2012")(0).Split("|"c)(2))
         Assert.Equal("006", Gerar("01/07/2012", "31/07/2012")(0).Split("|"c)(2))
