@@ -32,7 +32,9 @@ Public Module Programa
         ' Blank placeholders for the menu images; the screens use indexes up to 20.
         img_Menus = New ImageList
         For i = 0 To 20
-            img_Menus.Images.Add(New Bitmap(16, 16))
+            Dim imagem As New Bitmap(16, 16)
+            Graphics.FromImage(imagem).Clear(Color.White)
+            img_Menus.Images.Add(imagem)
         Next
         Variaveis.ErrorProvider = New ErrorProvider
         Cd_Sair = Keys.Escape
