@@ -58,10 +58,8 @@ Public Module Programa
 
         Dim configuracoes As Recordset = New Command With {.ActiveConnection = CnBanco,
             .CommandText = "SELECT * FROM DBO.TBL_EMPRESAS_FILIAIS_CONFIGURACOES_SPED WHERE CD_EMPRESA = ? AND CD_FILIAL = ?"}.Execute(Parameters:={parametros.CodigoEmpresa, parametros.CodigoFilial})
-        Dim barra As New StatusStrip
         Dim progresso As New ToolStripProgressBar
         Dim situacao As New ToolStripStatusLabel
-        barra.Items.AddRange({progresso, situacao})
         Dim entidade As String = ""
         Try
             Dim texto = New GeracaoBloco0(parametros, progresso, situacao, configuracoes).GerarBloco0(args.Length > 8 AndAlso CBool(args(8)), entidade)
