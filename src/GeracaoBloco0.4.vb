@@ -205,9 +205,9 @@ Partial Public Class GeracaoBloco0
 
         Dim ListaProdutos210 As List(Of ProdutoBloco210) = RetornarListaProdutosBloco210()
 
-        ' The 0220 list receives the same period filter and the same Bloco K and X_PDV settings
-        ' used to pick the sources above.
-        Dim ListaProdutos220 As List(Of ProdutoBloco220) = RetornarListaProdutosBloco220(Filtro, TbConfiguracoes.Fields("X_BLOCO_K").Value, Variaveis.X_PDV)
+        ' The 0220 list receives the query built above, so it covers every item that query lists
+        ' under the branch's settings.
+        Dim ListaProdutos220 As List(Of ProdutoBloco220) = RetornarListaProdutosBloco220(SqlPesquisa.ToString)
         If ListaProdutos.Count > 0 Then
             ProgressBar.Visible = True
             ProgressBar.Value = 0
@@ -279,7 +279,7 @@ Partial Public Class GeracaoBloco0
                 TextSped.Append("|")
                 ' Runs of spaces collapse to one and the ends are trimmed. For example, "CX  12 "
                 ' becomes "CX 12" and "UN  " becomes "UN".
-                TextSped.Append(Trim(Regex.Replace(DadosLoop.DS_UNIDADE_ABREVIATURA, " +", " ")))
+                TextSped.Append(RegistrarUnidade0190(Trim(Regex.Replace(DadosLoop.DS_UNIDADE_ABREVIATURA, " +", " "))))
                 TextSped.Append("|")
                 TextSped.Append(DadosLoop.CD_TIPO_ITEM)
                 TextSped.Append("|")
@@ -457,7 +457,7 @@ Partial Public Class GeracaoBloco0
                     TextSped.Append("|")
                     ' CStr throws on a null unit. The fallback query wraps DS_UNIDADE_ABREVIATURA
                     ' in ISNULL for this reason.
-                    TextSped.Append(Trim(Regex.Replace(CStr(TbExportarProdutos.Fields("DS_UNIDADE_ABREVIATURA").Value), " +", " ")))
+                    TextSped.Append(RegistrarUnidade0190(Trim(Regex.Replace(CStr(TbExportarProdutos.Fields("DS_UNIDADE_ABREVIATURA").Value), " +", " "))))
                     TextSped.Append("|")
                     TextSped.Append(TbExportarProdutos.Fields("CD_TIPO_ITEM").Value)
                     TextSped.Append("|")

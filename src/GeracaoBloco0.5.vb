@@ -109,7 +109,7 @@ Partial Public Class GeracaoBloco0
             Builder.Append("|") ' Separador 1
 
             ' Collapses runs of spaces and trims, e.g. "CX   12 " becomes "CX 12".
-            Builder.Append(Trim(Regex.Replace(produto.UnidadeConversao, " +", " "))) ' Unidade de conversão
+            Builder.Append(RegistrarUnidade0190(Trim(Regex.Replace(produto.UnidadeConversao, " +", " ")))) ' Unidade de conversão
 
             Builder.Append("|") ' Separador 2
 

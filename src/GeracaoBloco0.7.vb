@@ -4,48 +4,39 @@ Imports ADODB
 
 Partial Public Class GeracaoBloco0
 
-    ''' <summary>
-    ''' The item sources of the period, the same views the 0200 query reads: documents, purchases
-    ''' and point of sale, plus the production views when Bloco K is on.
-    ''' </summary>
-    Private Function SqlItensPeriodo(colunas As String, filtro As String, blocoK As Boolean, pdv As Boolean) As String
-        Dim fontes As New List(Of String) From {"NOTAS_FATURAMENTO_ITENS", "PDV_ITENS", "PDV_ITENS_MODELO_65"}
-        If Not pdv Then fontes.AddRange({"NOTAS_FATURAMENTO_1105", "OUTRAS_NOTAS_1105", "NOTAS_EMITIDAS_ITENS", "NOTAS_COMPRAS_ENTRADAS_ITENS"})
-        If blocoK AndAlso Not pdv Then fontes.AddRange({"ORDEM_PRODUCAO_REG0200", "K230_REG0200", "K235_REG0200", "K250_REG0200", "K255_REG0200"})
-        Return String.Join(" UNION ", fontes.Select(Function(f) String.Format("SELECT {0} FROM DBO.SEL_EXPORTA_SPED_FISCAL_{1} WHERE ({2})", colunas, f, filtro)))
+    ''' <summary>The units that the file's 0200 and 0220 lines name.</summary>
+    Private ReadOnly UnidadesArquivo As New HashSet(Of String)
+
+    ''' <summary>Notes a unit that a 0200 or 0220 line names, so that 0190 lists it, and returns it.</summary>
+    Private Function RegistrarUnidade0190(unidade As String) As String
+        UnidadesArquivo.Add(unidade)
+        Return unidade
     End Function
 
     ''' <summary>
-    ''' 0190: one line per unit that the period's items or their 0220 conversions use, and, with an
-    ''' inventory date, the units of the branch's stock.
+    ''' 0190: one line per unit that the 0200 and 0220 lines name. They are written first, so the
+    ''' 0190 lines go in at the position taken before them.
     ''' </summary>
-    Private Sub GerarRegistros0190()
+    Private Sub GerarRegistros0190(posicao As Integer)
         StatusBar.Text = "Aguarde... Pesquisando Unidades de Medida."
         Application.DoEvents()
-        Dim itens = SqlItensPeriodo("CD_MATERIAL, DS_UNIDADE_ABREVIATURA", Filtro, TbConfiguracoes.Fields("X_BLOCO_K").Value, Variaveis.X_PDV)
-        Dim sql As New StringBuilder
-        sql.AppendLine("SELECT UNIDADES.DS_UNIDADE_ABREVIATURA, UNIDADES.DS_UNIDADE FROM DBO.TBL_MATERIAIS_UNIDADES UNIDADES WHERE UNIDADES.DS_UNIDADE_ABREVIATURA IN (")
-        sql.AppendLine(String.Format("SELECT ITENS.DS_UNIDADE_ABREVIATURA FROM ({0}) ITENS UNION ", itens))
-        sql.Append(String.Format("SELECT CONVERSOES.DS_UNIDADE FROM DBO.TBL_UNIDADE_TRIBUTAVEL CONVERSOES INNER JOIN ({0}) ITENS ON ITENS.CD_MATERIAL = CONVERSOES.CD_MATERIAL", itens))
-        If ParametroPesquisa.DataInventario.HasValue Then
-            sql.AppendLine(" UNION SELECT MATERIAIS.DS_UNIDADE_ABREVIATURA FROM DBO.TBL_MATERIAIS MATERIAIS INNER JOIN DBO.SEL_MATERIAIS_ESTOQUE_SPEDFISCAL ESTOQUE ON ESTOQUE.CD_MATERIAL = MATERIAIS.CD_MATERIAL")
-            sql.Append(String.Format("WHERE ESTOQUE.CD_FILIAL = {0} AND ESTOQUE.CD_EMPRESA = {1}", ParametroPesquisa.CodigoFilial, ParametroPesquisa.CodigoEmpresa))
-        End If
-        sql.AppendLine(") ORDER BY UNIDADES.DS_UNIDADE_ABREVIATURA")
-        TbExportarUnidades.ActiveConnection = CnBanco
-        TbExportarUnidades.CursorLocation = CursorLocationEnum.adUseClient
-        Abrir_RecordSet(TbExportarUnidades, sql.ToString)
+        If UnidadesArquivo.Count = 0 Then Return
+        Dim unidades = UnidadesArquivo.ToArray
+        Dim sql = String.Format("SELECT DS_UNIDADE_ABREVIATURA, DS_UNIDADE FROM DBO.TBL_MATERIAIS_UNIDADES WHERE DS_UNIDADE_ABREVIATURA IN ({0}) ORDER BY DS_UNIDADE_ABREVIATURA", String.Join(", ", unidades.Select(Function(u) "?")))
+        TbExportarUnidades = New Command With {.ActiveConnection = CnBanco, .CommandText = sql}.Execute(Parameters:=unidades)
+        Dim linhas As New StringBuilder
         While Not TbExportarUnidades.EOF
-            TextSped.Append("|0190|")
-            TextSped.Append(Trim(Regex.Replace(TbExportarUnidades.Fields("DS_UNIDADE_ABREVIATURA").Value, " +", " ")))
-            TextSped.Append("|")
-            TextSped.Append(RemoveAcentosECaracteresEspeciais(TbExportarUnidades.Fields("DS_UNIDADE").Value))
-            TextSped.Append("|")
-            TextSped.AppendLine()
+            linhas.Append("|0190|")
+            linhas.Append(Trim(Regex.Replace(TbExportarUnidades.Fields("DS_UNIDADE_ABREVIATURA").Value, " +", " ")))
+            linhas.Append("|")
+            linhas.Append(RemoveAcentosECaracteresEspeciais(TbExportarUnidades.Fields("DS_UNIDADE").Value))
+            linhas.Append("|")
+            linhas.AppendLine()
             _TotalLinhasRegistro0190 += 1
             TbExportarUnidades.MoveNext()
         End While
         TbExportarUnidades.Close()
+        TextSped.Insert(posicao, linhas.ToString)
     End Sub
 
     ''' <summary>0450: the complementary information texts of the period's documents.</summary>
@@ -98,11 +89,11 @@ Partial Public Class GeracaoBloco0
             "INNER JOIN DBO.TBL_MATERIAIS COMPONENTE ON COMPONENTE.CD_MATERIAL = COMPOSICAO.CD_MATERIAL_COMPONENTE ORDER BY COMPOSICAO.CD_MATERIAL_COMPONENTE")
     End Function
 
-    ''' <summary>The unit conversions of the items that the period's sources list.</summary>
-    Private Function RetornarListaProdutosBloco220(filtro As String, blocoK As Boolean, pdv As Boolean) As List(Of ProdutoBloco220)
+    ''' <summary>The unit conversions of the items that the given query lists.</summary>
+    Private Function RetornarListaProdutosBloco220(sqlItens As String) As List(Of ProdutoBloco220)
         Return RepositorioBaseEmpresarial.ObterInstancia.BuscarTodosPorQuery(Of ProdutoBloco220)(
             "SELECT CD_MATERIAL, CD_MATERIAL AS CodigoProduto, DS_UNIDADE AS UnidadeConversao, NR_FATOR_CONVERSAO AS FatorConversao, DS_CODIGO_BARRAS AS CodigoBarra " &
-            String.Format("FROM DBO.TBL_UNIDADE_TRIBUTAVEL WHERE CD_MATERIAL IN (SELECT CD_MATERIAL FROM ({0}) ITENS) ORDER BY CD_MATERIAL, DS_UNIDADE", SqlItensPeriodo("CD_MATERIAL", filtro, blocoK, pdv)))
+            String.Format("FROM DBO.TBL_UNIDADE_TRIBUTAVEL WHERE CD_MATERIAL IN (SELECT CD_MATERIAL FROM ({0}) ITENS) ORDER BY CD_MATERIAL, DS_UNIDADE", sqlItens))
     End Function
 
     ''' <summary>

@@ -335,8 +335,9 @@ Partial Public Class GeracaoBloco0
                                    Me.ParametroPesquisa.CodigoEmpresa, Format(Me.ParametroPesquisa.DataInicio, "yyyy-MM-dd"), Format(Me.ParametroPesquisa.DataFinal.AddHours(23).AddMinutes(59).AddSeconds(59), "yyyy-MM-dd HH:mm:ss"))
             FiltroK = String.Format("(CD_FILIAL = {0} AND CD_EMPRESA = {1})", Me.ParametroPesquisa.CodigoFilial, Me.ParametroPesquisa.CodigoEmpresa)
             GerarRegistros0150_0175(descricaoEntidade)
-            GerarRegistros0190()
+            Dim inicio0190 As Integer = TextSped.Length
             GerarRegistros0200(versaoLayout, utilizarCodigoIdentificacao)
+            GerarRegistros0190(inicio0190)
             GerarRegistros0400()
             GerarRegistros0450()
             GerarRegistros0460()

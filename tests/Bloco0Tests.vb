@@ -87,4 +87,23 @@ Public Class Bloco0Tests
         Dim linhas = Gerar("01/01/2024", "31/01/2024")
         Assert.Equal("0000 0001 0002 0005 0100 0150 0175 0150 0150 0190 0190 0200 0200 0220 0400 0450 0460 0990", Registros(linhas))
     End Sub
+
+    <Fact>
+    Public Sub Unidades_do_0190_e_conversoes_0220_seguem_os_itens_do_0200()
+        Banco.Executar("INSERT INTO TBL_MATERIAIS_UNIDADES VALUES ('M3', 'METRO CÚBICO')", "INSERT INTO TBL_UNIDADE_TRIBUTAVEL VALUES (104, 'LT', 0.3, '')",
+                       "INSERT INTO SEL_EXPORTA_SPED_FISCAL_K220E_REG0200 (CD_EMPRESA, CD_FILIAL, DT_EMISSAO, CD_MATERIAL, DS_MATERIAL, CD_IDENTIFICACAO, DS_UNIDADE_ABREVIATURA, " &
+                       "CD_TIPO_ITEM, CD_NCM, CD_GENERO, AL_ICMS_DENTRO_UF) VALUES (1, 1, '2024-01-12', 104, 'SERRAGEM DE PINUS', 'SER-5', 'M3', '06', '44013900', '44', 19.5)")
+        ' An item that only the K220E view lists gets its unit, its conversion and the conversion's unit.
+        Dim linhas = Gerar("01/01/2024", "31/01/2024")
+        Assert.Equal("|0220|LT|0,300000||", linhas(Array.FindIndex(linhas, Function(l) l.StartsWith("|0200|104|")) + 1))
+        Assert.Equal({"CX", "KG", "LT", "M3", "UN"}, Unidades0190(linhas))
+        Assert.Equal("|0990|" & linhas.Length & "|", linhas.Last)
+        ' With model 55 off, the items of the model 55 notes leave 0200, and their units leave 0190.
+        Banco.Executar("UPDATE TBL_EMPRESAS_FILIAIS_CONFIGURACOES_SPED SET X_C170_MODELO_55 = 0")
+        Assert.Equal({"KG", "LT", "M3"}, Unidades0190(Gerar("01/01/2024", "31/01/2024")))
+    End Sub
+
+    Private Shared Function Unidades0190(linhas As String()) As String()
+        Return linhas.Where(Function(l) l.StartsWith("|0190|")).Select(Function(l) l.Split("|"c)(2)).ToArray
+    End Function
 End Class
