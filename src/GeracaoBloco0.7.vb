@@ -23,7 +23,7 @@ Partial Public Class GeracaoBloco0
         If UnidadesArquivo.Count = 0 Then Return
         Dim unidades = UnidadesArquivo.ToArray
         Dim sql = String.Format("SELECT DS_UNIDADE_ABREVIATURA, DS_UNIDADE FROM DBO.TBL_MATERIAIS_UNIDADES WHERE DS_UNIDADE_ABREVIATURA IN ({0}) ORDER BY DS_UNIDADE_ABREVIATURA", String.Join(", ", unidades.Select(Function(u) "?")))
-        TbExportarUnidades = New Command With {.ActiveConnection = CnBanco, .CommandText = sql}.Execute(Parameters:=unidades)
+        TbExportarUnidades = RepositorioBaseEmpresarial.ObterInstancia.Consultar(sql, unidades)
         Dim linhas As New StringBuilder
         While Not TbExportarUnidades.EOF
             linhas.Append("|0190|")

@@ -21,7 +21,8 @@ Namespace Global.Mivorio.Empresarial.Repositorio
             Return _instancia
         End Function
 
-        Private Function Consultar(sql As String, parametros As Object()) As Recordset
+        ''' <summary>The open recordset of the query, its "?" placeholders filled in order.</summary>
+        Public Function Consultar(sql As String, parametros As Object()) As Recordset
             Return New Command With {.ActiveConnection = CnBanco, .CommandText = sql}.Execute(Parameters:=parametros)
         End Function
 
