@@ -285,7 +285,7 @@ Public Class frm_Importar_IBPT
                 '
                 ' Importa a tabela de IBPT separado por estado
                 '
-                Dim linhasCSV() As String = File.ReadAllLines(arquivo.FullName, Encoding.UTF7)
+                Dim linhasCSV() As String = File.ReadAllLines(arquivo.FullName, Encoding.GetEncoding("ISO-8859-1"))
                 ProgressBar.Value = 0
                 ' The maximum is the full line count. The bar advances once per line, including
                 ' skipped lines, so it ends exactly full for each file.
@@ -394,17 +394,16 @@ Public Class frm_Importar_IBPT
                                         CnBanco.Execute(updateNBSEstadual.ToString)
                                         ' One update counts as one record however many branches it
                                         ' touched. Right after this, the updated branches are
-                                        ' removed from the copy with Except. Except compares
-                                        ' filial and empresa together, so a branch stored under a
-                                        ' different CD_EMPRESA stays in the copy and receives an
-                                        ' insert as well.
+                                        ' removed from the copy by CD_FILIAL, the key the update
+                                        ' used, so a branch stored under a different CD_EMPRESA
+                                        ' receives no insert as well.
                                         registrosAtualizadosNCM += 1
                                         '
                                         ' remove as empresas que necessitam de atualização
                                         ' para que o programa insira o registro faltante na
                                         ' próxima inserção
                                         '
-                                        empresasFiliaisClone = empresasFiliaisClone.Except(empresasFiliais_).ToDictionary(Function(f) f.Key, Function(v) v.Value)
+                                        empresasFiliaisClone = empresasFiliaisClone.Where(Function(f) Not empresasFiliais_.ContainsKey(f.Key)).ToDictionary(Function(f) f.Key, Function(v) v.Value)
 
                                     End If
                                     '
@@ -547,17 +546,16 @@ Public Class frm_Importar_IBPT
                                         CnBanco.Execute(updateNCMEstadual.ToString)
                                         ' One update counts as one record however many branches it
                                         ' touched. Right after this, the updated branches are
-                                        ' removed from the copy with Except. Except compares
-                                        ' filial and empresa together, so a branch stored under a
-                                        ' different CD_EMPRESA stays in the copy and receives an
-                                        ' insert as well.
+                                        ' removed from the copy by CD_FILIAL, the key the update
+                                        ' used, so a branch stored under a different CD_EMPRESA
+                                        ' receives no insert as well.
                                         registrosAtualizadosNCM += 1
                                         '
                                         ' remove as empresas que necessitam de atualização
                                         ' para que o programa insira o registro faltante na
                                         ' próxima inserção
                                         '
-                                        empresasFiliaisClone = empresasFiliaisClone.Except(empresasFiliais_).ToDictionary(Function(f) f.Key, Function(v) v.Value)
+                                        empresasFiliaisClone = empresasFiliaisClone.Where(Function(f) Not empresasFiliais_.ContainsKey(f.Key)).ToDictionary(Function(f) f.Key, Function(v) v.Value)
 
                                     End If
                                     '
