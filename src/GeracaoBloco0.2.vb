@@ -268,7 +268,7 @@ Partial Public Class GeracaoBloco0
                             DsComplemento = DsComplemento.Replace("|", "")
                             DsComplemento = RemoveAcentosECaracteresEspeciais(DsComplemento)
 
-                            TextSped.Append(DsComplemento)
+                            TextSped.Append(Left(DsComplemento, 60))
                         End If
 
                         TextSped.Append("|")

@@ -13,7 +13,7 @@ Partial Public Class GeracaoBloco0
 
     Private Sub GerarBloco16010150()
 
-        Dim _configuracao = (New Mivorio.Empresarial.Negocios.Cadastros.BuscaFilialServico(Mivorio.Empresarial.Negocios.IoC.Kernel.Get(Of BancoContexto)()).BuscarConfiguracaoEmpresaSped(CInt(Variaveis.Codigo_Filial), CInt(Variaveis.Codigo_Empresa)))
+        Dim _configuracao = (New Mivorio.Empresarial.Negocios.Cadastros.BuscaFilialServico(Mivorio.Empresarial.Negocios.IoC.Kernel.Get(Of BancoContexto)()).BuscarConfiguracaoEmpresaSped(CInt(ParametroPesquisa.CodigoFilial), CInt(ParametroPesquisa.CodigoEmpresa)))
 
         If _configuracao.Gerar1601 Then
 
@@ -36,9 +36,11 @@ Partial Public Class GeracaoBloco0
                     TextSped.Append(_itens(0).Pais.CodigoBacen)
                 End If
                 TextSped.Append("|")
-                TextSped.Append(_itens(0).Entidade.NumeroCPFCNPJ.Replace(".", "").Replace("/", "").Replace("-", ""))
+                ' More than 11 digits is a CNPJ and fills the CNPJ field; a CPF fills the CPF field.
+                Dim _documento As String = _itens(0).Entidade.NumeroCPFCNPJ.Replace(".", "").Replace("/", "").Replace("-", "")
+                TextSped.Append(If(Len(_documento) > 11, _documento, ""))
                 TextSped.Append("|")
-                ' The second pipe leaves one empty field before the state registration.
+                TextSped.Append(If(Len(_documento) > 11, "", _documento))
                 TextSped.Append("|")
                 ' Exempt customers get an empty registration; the test is trimmed and
                 ' case-sensitive.
@@ -125,15 +127,17 @@ Partial Public Class GeracaoBloco0
                     Case "txt_Entidade"
                         TextSped.Append("03")
                     Case "COD_PAIS"
+                        TextSped.Append("04")
                     Case "txt_NrCNPJ"
                         _log.ValorAnterior = _log.ValorAnterior.Replace(".", "").Replace("-", "").Replace("/", "")
-                        ' Digit count picks the code: "12345678901" has 11 characters and gives
-                        ' 06, while 14 CNPJ digits give 05.
-                        TextSped.Append(If(Len(_log.ValorAtual) > 11, "05", "06"))
+                        ' The new value's digit count picks the code: "123.456.789-01" has 11
+                        ' digits and gives 06, while 14 CNPJ digits give 05.
+                        TextSped.Append(If(Len(_log.ValorAtual?.Replace(".", "").Replace("-", "").Replace("/", "")) > 11, "05", "06"))
                     Case "txt_IE"
                         _log.ValorAnterior = _log.ValorAnterior.Replace(".", "").Replace("-", "").Replace("/", "")
                         TextSped.Append("07")
                     Case "COD_MUN"
+                        TextSped.Append("08")
                     Case "txt_Suframa"
                         TextSped.Append("09")
                     Case "txt_Endereco"

@@ -181,7 +181,7 @@ Partial Public Class GeracaoBloco0
         ElseIf TbConfiguracoes.Fields("X_C170_MODELO_55").Value Then
             ' Point-of-sale installation: only invoiced items and point-of-sale items are read.
             SqlPesquisa.AppendLine(String.Format("SELECT CD_MATERIAL, DS_MATERIAL, CD_IDENTIFICACAO, ISNULL(CD_CODBARRA,'') AS CD_CODBARRA, ISNULL(CD_IMPORTACAO,'') AS CD_IMPORTACAO, ISNULL(DS_UNIDADE_ABREVIATURA, '') AS DS_UNIDADE_ABREVIATURA, ISNULL(CD_TIPO_ITEM,'') AS CD_TIPO_ITEM, ISNULL(CD_NCM,'') AS CD_NCM, ISNULL(CD_EX,'') AS CD_EX, ISNULL(CD_GENERO,'') AS CD_GENERO, AL_ICMS_DENTRO_UF, CD_CEST, DS_MATERIAL_NF FROM DBO.SEL_EXPORTA_SPED_FISCAL_NOTAS_FATURAMENTO_ITENS WHERE ({0}) UNION", Filtro))
-            SqlPesquisa.AppendLine(String.Format("SELECT CD_MATERIAL, DS_MATERIAL, CD_IDENTIFICACAO, ISNULL(CD_CODBARRA,'') AS CD_CODBARRA, ISNULL(CD_IMPORTACAO,'') AS CD_IMPORTACAO, ISNULL(DS_UNIDADE_ABREVIATURA, '') AS DS_UNIDADE_ABREVIATURA, ISNULL(CD_TIPO_ITEM,'') AS CD_TIPO_ITEM, ISNULL(CD_NCM,'') AS CD_NCM, ISNULL(CD_EX,'') AS CD_EX, ISNULL(CD_GENERO,'') AS CD_GENERO, AL_ICMS_DENTRO_UF, CD_CEST, DS_MATERIAL_NF FROM DBO.SEL_EXPORTA_SPED_FISCAL_PDV_ITENS_MODELO_65     WHERE ({0}) UNION", Filtro))
+            SqlPesquisa.AppendLine(String.Format("SELECT CD_MATERIAL, DS_MATERIAL, CD_IDENTIFICACAO, ISNULL(CD_CODBARRA,'') AS CD_CODBARRA, ISNULL(CD_IMPORTACAO,'') AS CD_IMPORTACAO, ISNULL(DS_UNIDADE_ABREVIATURA, '') AS DS_UNIDADE_ABREVIATURA, ISNULL(CD_TIPO_ITEM,'') AS CD_TIPO_ITEM, ISNULL(CD_NCM,'') AS CD_NCM, ISNULL(CD_EX,'') AS CD_EX, ISNULL(CD_GENERO,'') AS CD_GENERO, AL_ICMS_DENTRO_UF, CD_CEST, DS_MATERIAL_NF FROM DBO.SEL_EXPORTA_SPED_FISCAL_PDV_ITENS_MODELO_65     WHERE ({0}) UNION", FiltroPDV))
             SqlPesquisa.AppendLine(String.Format("SELECT CD_MATERIAL, DS_MATERIAL, CD_IDENTIFICACAO, ISNULL(CD_CODBARRA,'') AS CD_CODBARRA, ISNULL(CD_IMPORTACAO,'') AS CD_IMPORTACAO, ISNULL(DS_UNIDADE_ABREVIATURA, '') AS DS_UNIDADE_ABREVIATURA, ISNULL(CD_TIPO_ITEM,'') AS CD_TIPO_ITEM, ISNULL(CD_NCM,'') AS CD_NCM, ISNULL(CD_EX,'') AS CD_EX, ISNULL(CD_GENERO,'') AS CD_GENERO, AL_ICMS_DENTRO_UF, CD_CEST, DS_MATERIAL_NF FROM DBO.SEL_EXPORTA_SPED_FISCAL_PDV_ITENS               WHERE ({0}) GROUP BY CD_MATERIAL, DS_MATERIAL, CD_IDENTIFICACAO, CD_CODBARRA, CD_IMPORTACAO, DS_UNIDADE_ABREVIATURA, CD_TIPO_ITEM, CD_NCM, CD_EX, CD_GENERO, AL_ICMS_DENTRO_UF, CD_CEST, DS_MATERIAL_NF", FiltroPDV))
         Else
             ' Point-of-sale installation with X_C170_MODELO_55 off: invoiced items exclude models
@@ -197,7 +197,7 @@ Partial Public Class GeracaoBloco0
 
         ' This per-branch setting chooses the description: DS_MATERIAL_NF when it is on,
         ' DS_MATERIAL when it is off.
-        Dim X_NOME_VENDA_MATERIAIS As Boolean = RepositorioBaseEmpresarial.ObterInstancia.BuscarPorQuery(Of Boolean)(String.Format("SELECT X_NOME_VENDA_MATERIAIS FROM TBL_EMPRESAS_FILIAIS WHERE CD_FILIAL = {0}", Variaveis.Codigo_Filial))
+        Dim X_NOME_VENDA_MATERIAIS As Boolean = RepositorioBaseEmpresarial.ObterInstancia.BuscarPorQuery(Of Boolean)(String.Format("SELECT X_NOME_VENDA_MATERIAIS FROM TBL_EMPRESAS_FILIAIS WHERE CD_FILIAL = {0}", ParametroPesquisa.CodigoFilial))
 
         ' The 0205, 0210 and 0220 source lists are loaded once here and filtered in memory for
         ' each item, instead of querying once per item.
@@ -480,9 +480,9 @@ Partial Public Class GeracaoBloco0
                     TextSped.Append(TbExportarProdutos.Fields("AL_ICMS_DENTRO_UF").Value)
                     TextSped.Append("|")
                     'Modificação para atender a versão 011 198 do blco 0200
-                    If VersaoLayout = "011" OrElse VersaoLayout = "012" OrElse VersaoLayout = "013" Then
-                        ' Replace needs a non-null CD_CEST whenever one of these versions is
-                        ' selected. Dots are removed, so "28.038.00" becomes "2803800".
+                    If Convert.ToInt16(VersaoLayout) > 10 Then
+                        ' Replace needs a non-null CD_CEST from version 011 on, as in the period
+                        ' stage. Dots are removed, so "28.038.00" becomes "2803800".
                         TextSped.Append(Replace(TbExportarProdutos.Fields("CD_CEST").Value, ".", ""))
                     End If
                     TextSped.Append("|")

@@ -80,8 +80,8 @@ Partial Public Class GeracaoBloco0
         sql.AppendLine("SELECT CD_ATIVIDADE ")
         sql.AppendLine("FROM TBL_EMPRESAS_FILIAIS_CONFIGURACOES_SPED ")
 
-        ' Uses the company and branch currently held in Variaveis.
-        sql.AppendLine(String.Format("WHERE CD_EMPRESA = {0} AND CD_FILIAL = {1}", Variaveis.Codigo_Empresa, Variaveis.Codigo_Filial))
+        ' Uses the company and branch being exported.
+        sql.AppendLine(String.Format("WHERE CD_EMPRESA = {0} AND CD_FILIAL = {1}", ParametroPesquisa.CodigoEmpresa, ParametroPesquisa.CodigoFilial))
 
         Return Funcoes.retornarValorConsulta(Of Integer)(sql.ToString(), 0, False)
 

@@ -225,9 +225,8 @@ Partial Public Class GeracaoBloco0
         Me.ProgressBar = progressBar
         Me.StatusBar = statusBar
         Me.TbConfiguracoes = tbConfiguracoes
-        ' Reads the company from Variaveis.Codigo_Empresa, not from
-        ' ParametroPesquisa.CodigoEmpresa.
-        CodigoProdutoNFe = RepositorioBaseEmpresarial.ObterInstancia.BuscarPorQuery(Of Integer)(String.Format("SELECT NR_CODIGO_PRODUTO_NFE FROM DBO.TBL_EMPRESAS WHERE CD_EMPRESA = {0}", Variaveis.Codigo_Empresa))
+        ' Reads the company being exported, ParametroPesquisa.CodigoEmpresa.
+        CodigoProdutoNFe = RepositorioBaseEmpresarial.ObterInstancia.BuscarPorQuery(Of Integer)(String.Format("SELECT NR_CODIGO_PRODUTO_NFE FROM DBO.TBL_EMPRESAS WHERE CD_EMPRESA = {0}", Me.ParametroPesquisa.CodigoEmpresa))
     End Sub
 
     Public Function GerarBloco0(ByVal utilizarCodigoIdentificacao As Boolean, ByRef descricaoEntidade As String) As String
@@ -485,7 +484,7 @@ Partial Public Class GeracaoBloco0
     ''' </summary>
     Public Sub GerarRegistro0002()
 
-        Dim Bloco0Servico As New Bloco0Servico(RepositorioBaseEmpresarial.ObterInstancia, Variaveis.Codigo_Filial, Variaveis.Codigo_Empresa)
+        Dim Bloco0Servico As New Bloco0Servico(RepositorioBaseEmpresarial.ObterInstancia, Me.ParametroPesquisa.CodigoFilial, Me.ParametroPesquisa.CodigoEmpresa)
         ' The service text is followed by a line break added here.
         TextSped.Append(Bloco0Servico.GerarRegistro002())
         TextSped.AppendLine()

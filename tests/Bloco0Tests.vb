@@ -4,6 +4,8 @@ Public Class Bloco0Tests
     Public Sub New()
         Banco.Executar(File.ReadAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "dados", "bloco0.sql")))
         Variaveis.X_PDV = False
+        Variaveis.Codigo_Empresa = 1
+        Variaveis.Codigo_Filial = 1
     End Sub
 
     ''' <summary>Runs the bloco0 mode of the start and returns the lines of the file it writes.</summary>
@@ -101,6 +103,28 @@ Public Class Bloco0Tests
         ' With model 55 off, the items of the model 55 notes leave 0200, and their units leave 0190.
         Banco.Executar("UPDATE TBL_EMPRESAS_FILIAIS_CONFIGURACOES_SPED SET X_C170_MODELO_55 = 0")
         Assert.Equal({"KG", "LT", "M3"}, Unidades0190(Gerar("01/01/2024", "31/01/2024")))
+    End Sub
+
+    <Fact>
+    Public Sub Exporta_a_empresa_e_a_filial_pedidas_e_nao_as_da_sessao()
+        Banco.Executar("INSERT INTO TBL_EMPRESAS VALUES (2, 'OUTRA', 1)", "INSERT INTO TBL_EMPRESAS_FILIAIS (CD_EMPRESA, CD_FILIAL, X_ATIVA, X_NOME_VENDA_MATERIAIS) VALUES (2, 2, 1, 1)",
+                       "INSERT INTO TBL_EMPRESAS_FILIAIS_CONFIGURACOES_SPED (CD_EMPRESA, CD_FILIAL, CD_ATIVIDADE, CD_CLAS_ESTAB_IND, X_GERAR_1601) VALUES (2, 2, 1, '01', 0)")
+        Dim esperado = Gerar("01/01/2024", "31/01/2024", "31/12/2023")
+        Variaveis.Codigo_Empresa = 2
+        Variaveis.Codigo_Filial = 2
+        Assert.Equal(esperado, Gerar("01/01/2024", "31/01/2024", "31/12/2023"))
+    End Sub
+
+    <Fact>
+    Public Sub CPF_no_campo_do_CPF_no_1601_e_codigo_06_no_0175_e_CEST_do_inventario()
+        Banco.Executar("UPDATE TBL_ENTIDADES SET NR_CPFCNPJ = '987.654.321-00' WHERE CD_ENTIDADE = 13", "UPDATE TBL_MATERIAIS SET CD_CEST = '28.038.00' WHERE CD_MATERIAL = 103",
+                       "INSERT INTO TBL_LOG (DS_TABELA, CD_CHAVE_TABELA, DS_CAMPO, DS_DADOS_ANTERIORES, DS_DADOS_ATUAIS, DT_LOG, CD_USUARIO) " &
+                       "VALUES ('TBL_ENTIDADES', 11, 'txt_NrCNPJ', '123.456.789-00', '123.456.789-01', '2024-01-09 10:00:00', 1)")
+        Dim linhas = Gerar("01/01/2024", "31/01/2024", "31/12/2023")
+        Assert.Contains(linhas, Function(l) l.StartsWith("|0150|98765432100|CLIENTE CARTAO|1058||98765432100|254.111.222|"))
+        Assert.Contains("|0175|09012024|06|12345678900|", linhas)
+        ' The inventory stage writes the CEST from version 011 on, as the period stage does.
+        Assert.Contains("|0200|103|TINTA BRANCA|||PC|00|32091000||99||17,00|2803800|", linhas)
     End Sub
 
     Private Shared Function Unidades0190(linhas As String()) As String()
