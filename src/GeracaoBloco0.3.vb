@@ -45,7 +45,7 @@ Partial Public Class GeracaoBloco0
                 ' Exempt customers get an empty registration; the test is trimmed and
                 ' case-sensitive.
                 If _itens(0).Entidade.InscricaoEstadual.Trim <> "ISENTO" Then
-                    TextSped.Append(_itens(0).Entidade.InscricaoEstadual.Replace("-", ""))
+                    TextSped.Append(_itens(0).Entidade.InscricaoEstadual.Replace(".", "").Replace("-", "").Replace("/", ""))
                 End If
                 TextSped.Append("|")
                 TextSped.Append(_itens(0).Cidade.CodigoRais)

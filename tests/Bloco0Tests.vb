@@ -121,7 +121,7 @@ Public Class Bloco0Tests
                        "INSERT INTO TBL_LOG (DS_TABELA, CD_CHAVE_TABELA, DS_CAMPO, DS_DADOS_ANTERIORES, DS_DADOS_ATUAIS, DT_LOG, CD_USUARIO) " &
                        "VALUES ('TBL_ENTIDADES', 11, 'txt_NrCNPJ', '123.456.789-00', '123.456.789-01', '2024-01-09 10:00:00', 1)")
         Dim linhas = Gerar("01/01/2024", "31/01/2024", "31/12/2023")
-        Assert.Contains(linhas, Function(l) l.StartsWith("|0150|98765432100|CLIENTE CARTAO|1058||98765432100|254.111.222|"))
+        Assert.Contains(linhas, Function(l) l.StartsWith("|0150|98765432100|CLIENTE CARTAO|1058||98765432100|254111222|"))
         Assert.Contains("|0175|09012024|06|12345678900|", linhas)
         ' The inventory stage writes the CEST from version 011 on, as the period stage does.
         Assert.Contains("|0200|103|TINTA BRANCA|||PC|00|32091000||99||17,00|2803800|", linhas)
