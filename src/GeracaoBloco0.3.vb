@@ -26,7 +26,8 @@ Partial Public Class GeracaoBloco0
                 TextSped.Append("0150")
                 TextSped.Append("|")
                 ' Digits only: "12.345.678/0001-90" becomes "12345678000190".
-                TextSped.Append(_itens(0).Entidade.NumeroCPFCNPJ.Replace(".", "").Replace("/", "").Replace("-", ""))
+                Dim _documento As String = _itens(0).Entidade.NumeroCPFCNPJ.Replace(".", "").Replace("/", "").Replace("-", "")
+                TextSped.Append(_documento)
                 TextSped.Append("|")
                 ' Pipes are removed because "|" separates fields.
                 TextSped.Append(Funcoes.RemoveAcentosECaracteresEspeciais(_itens(0).Entidade.Nome).Replace("|", ""))
@@ -37,7 +38,6 @@ Partial Public Class GeracaoBloco0
                 End If
                 TextSped.Append("|")
                 ' More than 11 digits is a CNPJ and fills the CNPJ field; a CPF fills the CPF field.
-                Dim _documento As String = _itens(0).Entidade.NumeroCPFCNPJ.Replace(".", "").Replace("/", "").Replace("-", "")
                 TextSped.Append(If(Len(_documento) > 11, _documento, ""))
                 TextSped.Append("|")
                 TextSped.Append(If(Len(_documento) > 11, "", _documento))
