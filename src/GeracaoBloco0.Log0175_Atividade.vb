@@ -76,7 +76,7 @@ Partial Public Class GeracaoBloco0
 
     Private Function ObterTipoAtividade() As Integer
 
-        Dim sql As StringBuilder = New StringBuilder(107)
+        Dim sql As New StringBuilder
         sql.AppendLine("SELECT CD_ATIVIDADE ")
         sql.AppendLine("FROM TBL_EMPRESAS_FILIAIS_CONFIGURACOES_SPED ")
 

@@ -74,10 +74,10 @@ Partial Public Class GeracaoBloco0
         Dim DsBairro As String
         Dim dsEntidade As String
 
-        ' CursorLocation 3 is adUseClient in ADODB. A client-side cursor gives a real RecordCount,
-        ' which the early exit and the progress bar maximum both depend on.
+        ' A client-side cursor gives a real RecordCount, which the early exit and the progress bar
+        ' maximum both depend on.
         TbExportarParticipantes.ActiveConnection = CnBanco
-        TbExportarParticipantes.CursorLocation = 3
+        TbExportarParticipantes.CursorLocation = ADODB.CursorLocationEnum.adUseClient
         Dim sql As New Text.StringBuilder
         Dim lista175Log As List(Of ParticipanteBloco175Log) = New List(Of ParticipanteBloco175Log)
         If Not X_PDV Then

@@ -380,9 +380,9 @@ Partial Public Class GeracaoBloco0
             StatusBar.Text = "Aguarde... Pesquisando Dados Inventário - 0200."
             Application.DoEvents()
 
-            ' State 1 is adStateOpen. Opening an ADO recordset that is already open raises an
-            ' error, so it is closed first.
-            If TbExportarProdutos.State = 1 Then TbExportarProdutos.Close()
+            ' Opening an ADO recordset that is already open raises an error, so it is closed
+            ' first.
+            If TbExportarProdutos.State = ObjectStateEnum.adStateOpen Then TbExportarProdutos.Close()
 
             If Not String.IsNullOrEmpty(Trim(SqlPesquisa.ToString)) Then
                 ' The period query is copied before Clear because Clear empties the builder. It is
