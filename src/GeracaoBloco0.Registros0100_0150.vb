@@ -79,7 +79,7 @@ Partial Public Class GeracaoBloco0
         TbExportarParticipantes.ActiveConnection = CnBanco
         TbExportarParticipantes.CursorLocation = ADODB.CursorLocationEnum.adUseClient
         Dim sql As New Text.StringBuilder
-        Dim lista175Log As List(Of ParticipanteBloco175Log) = New List(Of ParticipanteBloco175Log)
+        Dim lista175Log As List(Of ParticipanteBloco175Log)
         If Not X_PDV Then
             ' Every SELECT lists the same twelve columns in the same order, as UNION requires.
             ' UNION also drops rows that match in all twelve columns, so a participant found in
@@ -116,7 +116,7 @@ Partial Public Class GeracaoBloco0
             sql.AppendLine(String.Format("SELECT CD_ENTIDADE, DS_ENTIDADE, CD_PAIS_BACEN, NR_CPFCNPJ, NR_IE, NR_IE_PRODUTOR_RURAL, CD_RAIS, NR_IE_SUFRAMA, DS_ENDERECO, NR_NUMERO, DS_COMPLEMENTO, DS_BAIRRO FROM DBO.SEL_EXPORTA_SPED_FISCAL_PARTICIPANTES_NOTAS_EMITIDAS " & _
                                          "                              WHERE ({0}) " & _
                                          "GROUP BY CD_ENTIDADE, DS_ENTIDADE, CD_PAIS_BACEN, NR_CPFCNPJ, NR_IE, NR_IE_PRODUTOR_RURAL, CD_RAIS, NR_IE_SUFRAMA, DS_ENDERECO, NR_NUMERO, DS_COMPLEMENTO, DS_BAIRRO UNION", Filtro))
-            sql.AppendLine(GerarConsultaCteOs150(CStr(Filtro)))
+            sql.AppendLine(GerarConsultaCteOs150(Filtro))
         Else
             ' In PDV mode only billing invoice participants are listed. GROUP BY collapses
             ' repeated rows, because there is no UNION to do it here.
@@ -132,12 +132,12 @@ Partial Public Class GeracaoBloco0
 
         Abrir_RecordSet(TbExportarParticipantes, sql.ToString())
 
-        Dim QtdFiltroPDV As Long = Busca_Count("SEL_EXPORTA_SPED_FISCAL_PARTICIPANTES_VENDAS_PDV", CStr(FiltroPDV))
+        Dim QtdFiltroPDV As Long = Busca_Count("SEL_EXPORTA_SPED_FISCAL_PARTICIPANTES_VENDAS_PDV", FiltroPDV)
         ' The K movement count is limited to the search period. Dates are sent as yyyy-MM-dd with
         ' CONVERT style 102, so the server's date format setting does not change the result.
-        Dim QtFiltroK As Long = Busca_Count("SEL_EXPORTA_SPED_FISCAL_K_REG0200", CStr(FiltroK & " AND (DT_MOVKARDEX BETWEEN " & "CONVERT(DATETIME, '" & Format(ParametroPesquisa.DataInicio, "yyyy-MM-dd") & "', 102) AND CONVERT(DATETIME, '" & Format(ParametroPesquisa.DataFinal, "yyyy-MM-dd") & "', 102))"))
-        Dim QtdFiltroInventario As Long = Busca_Count("SEL_EXPORTA_SPED_FISCAL_K250", CStr(Filtro))
-        Dim QtdFiltroOrdemProducao As Long = Busca_Count("SEL_EXPORTA_SPED_FISCAL_K230", CStr(Filtro))
+        Dim QtFiltroK As Long = Busca_Count("SEL_EXPORTA_SPED_FISCAL_K_REG0200", FiltroK & " AND (DT_MOVKARDEX BETWEEN " & "CONVERT(DATETIME, '" & Format(ParametroPesquisa.DataInicio, "yyyy-MM-dd") & "', 102) AND CONVERT(DATETIME, '" & Format(ParametroPesquisa.DataFinal, "yyyy-MM-dd") & "', 102))")
+        Dim QtdFiltroInventario As Long = Busca_Count("SEL_EXPORTA_SPED_FISCAL_K250", Filtro)
+        Dim QtdFiltroOrdemProducao As Long = Busca_Count("SEL_EXPORTA_SPED_FISCAL_K230", Filtro)
 
         ' Leaves without writing anything only when there are no participants and all four related
         ' counts are zero or less.
@@ -218,7 +218,7 @@ Partial Public Class GeracaoBloco0
                         Else
                             ' A stored "0" is written as an empty field rather than as a zero
                             ' CNPJ.
-                            If Cnpj.ToString = "0" Then
+                            If Cnpj = "0" Then
                                 TextSped.Append("")
                             Else
                                 TextSped.Append(Cnpj)
@@ -229,7 +229,7 @@ Partial Public Class GeracaoBloco0
                         If Trim(Cpf) = "" Then
                             TextSped.Append("")
                         Else
-                            If Cpf.ToString = "0" Then
+                            If Cpf = "0" Then
                                 TextSped.Append("")
                             Else
                                 TextSped.Append(Cpf)

@@ -13,7 +13,7 @@ Partial Public Class GeracaoBloco0
 
     Private Sub GerarBloco16010150()
 
-        Dim _configuracao = (New Mivorio.Empresarial.Negocios.Cadastros.BuscaFilialServico(Mivorio.Empresarial.Negocios.IoC.Kernel.Get(Of BancoContexto)()).BuscarConfiguracaoEmpresaSped(CInt(ParametroPesquisa.CodigoFilial), CInt(ParametroPesquisa.CodigoEmpresa)))
+        Dim _configuracao = (New Mivorio.Empresarial.Negocios.Cadastros.BuscaFilialServico(Mivorio.Empresarial.Negocios.IoC.Kernel.Get(Of BancoContexto)()).BuscarConfiguracaoEmpresaSped(ParametroPesquisa.CodigoFilial, ParametroPesquisa.CodigoEmpresa))
 
         If _configuracao.Gerar1601 Then
 

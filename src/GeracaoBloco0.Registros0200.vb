@@ -190,10 +190,8 @@ Partial Public Class GeracaoBloco0
             SqlPesquisa.AppendLine(String.Format("SELECT CD_MATERIAL, DS_MATERIAL, CD_IDENTIFICACAO, ISNULL(CD_CODBARRA,'') AS CD_CODBARRA, ISNULL(CD_IMPORTACAO,'') AS CD_IMPORTACAO, ISNULL(DS_UNIDADE_ABREVIATURA, '') AS DS_UNIDADE_ABREVIATURA, ISNULL(CD_TIPO_ITEM,'') AS CD_TIPO_ITEM, ISNULL(CD_NCM,'') AS CD_NCM, ISNULL(CD_EX,'') AS CD_EX, ISNULL(CD_GENERO,'') AS CD_GENERO, AL_ICMS_DENTRO_UF, CD_CEST, DS_MATERIAL_NF FROM DBO.SEL_EXPORTA_SPED_FISCAL_PDV_ITENS               WHERE ({0}) GROUP BY CD_MATERIAL, DS_MATERIAL, CD_IDENTIFICACAO, CD_CODBARRA, CD_IMPORTACAO, DS_UNIDADE_ABREVIATURA, CD_TIPO_ITEM, CD_NCM, CD_EX, CD_GENERO, AL_ICMS_DENTRO_UF, CD_CEST, DS_MATERIAL_NF", FiltroPDV))
         End If
 
-        Dim ListaProdutos As New List(Of ProdutosBlocoK)
-        ' The query result replaces the list created on the line above. An empty result skips the
-        ' whole period loop, but the inventory stage still runs.
-        ListaProdutos = RepositorioBaseEmpresarial.ObterInstancia.BuscarTodosPorQuery(Of ProdutosBlocoK)(SqlPesquisa.ToString)
+        ' An empty result skips the whole period loop, but the inventory stage still runs.
+        Dim ListaProdutos As List(Of ProdutosBlocoK) = RepositorioBaseEmpresarial.ObterInstancia.BuscarTodosPorQuery(Of ProdutosBlocoK)(SqlPesquisa.ToString)
 
         ' This per-branch setting chooses the description: DS_MATERIAL_NF when it is on,
         ' DS_MATERIAL when it is off.
@@ -320,7 +318,7 @@ Partial Public Class GeracaoBloco0
                     Dim ListaProdutosLogFiltro = ListaProdutosLog.Where(Function(item) item.CodigoProduto = CodigoProduto).ToList()
                     ' The flag passed here follows CodigoProdutoNFe, the same setting that chose
                     ' CD_IDENTIFICACAO for the 0200 code, so both lines use the same item code.
-                    TextSped.Append(GerarLinhasBloco205(ListaProdutosLogFiltro, If(CodigoProdutoNFe = 1, True, False)))
+                    TextSped.Append(GerarLinhasBloco205(ListaProdutosLogFiltro, CodigoProdutoNFe = 1))
                 End If
 
                 ' 0210 lines are written only when the period starts before 2023 and Bloco K is

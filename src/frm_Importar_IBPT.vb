@@ -209,8 +209,7 @@ Public Class frm_Importar_IBPT
             ' Paired with Loading_Fim on both the success path and the error path. The validation
             ' exits above happen before this call.
             Call Loading_Inicia()
-            Dim noPrincipal As New TreeNode
-            noPrincipal = TreeView.Nodes.Add("Informações Arquivo: " & txt_Caminho_Arquivo.Text)
+            Dim noPrincipal As TreeNode = TreeView.Nodes.Add("Informações Arquivo: " & txt_Caminho_Arquivo.Text)
             TreeView.SelectedNode = noPrincipal
 
             Dim estados As New List(Of String)
@@ -311,7 +310,7 @@ Public Class frm_Importar_IBPT
                     ' whose third field is not exactly "0" or "1" is skipped and only advances the
                     ' progress bar. A line with fewer than three fields throws, and the import
                     ' stops in the outer Catch.
-                    dados = Split(line.ToString, ";")
+                    dados = Split(line, ";")
 
                     '
                     ' Trata a linha conforme o código retornado no CSV.
