@@ -176,32 +176,26 @@ Public Class frm_Importar_IBPT
         Dim dados() As String
         Dim Comando As String = ""
 
-        Dim registrosCadastradosNCM As Long = 0
-        Dim registrosAtualizadosNCM As Long = 0
+        Dim registrosCadastrados As Long = 0
+        Dim registrosAtualizados As Long = 0
+        Dim rsNBS = New Recordset
+        Dim rsEstadual = New Recordset
         Dim rsNCM = New Recordset
-        Dim rsNCM_ESTADUAL = New Recordset
-        Dim rsNCM_AUX = New Recordset
-
-        Dim rsNBS As New Recordset
 
         Dim dtInicio As String = ""
         Dim dtFim As String = ""
 
         ' All recordsets use client-side cursors so RecordCount returns the real row count. The
         ' RecordCount > 0 checks below depend on that.
-        With rsNCM
-            .ActiveConnection = CnBanco
-            .CursorLocation = CursorLocationEnum.adUseClient
-        End With
-        With rsNCM_ESTADUAL
-            .ActiveConnection = CnBanco
-            .CursorLocation = CursorLocationEnum.adUseClient
-        End With
-        With rsNCM_AUX
-            .ActiveConnection = CnBanco
-            .CursorLocation = CursorLocationEnum.adUseClient
-        End With
         With rsNBS
+            .ActiveConnection = CnBanco
+            .CursorLocation = CursorLocationEnum.adUseClient
+        End With
+        With rsEstadual
+            .ActiveConnection = CnBanco
+            .CursorLocation = CursorLocationEnum.adUseClient
+        End With
+        With rsNCM
             .ActiveConnection = CnBanco
             .CursorLocation = CursorLocationEnum.adUseClient
         End With
@@ -320,7 +314,7 @@ Public Class frm_Importar_IBPT
                             '
                             ' Trata o código para NBS.
                             '
-                            With rsNCM
+                            With rsNBS
                                 ' The recordset is reused for every line, and ADO refuses to open
                                 ' a recordset that is already open. In this branch it holds the
                                 ' TBL_MATERIAIS_NBS row, whose CD_NBS is used below.
@@ -334,7 +328,7 @@ Public Class frm_Importar_IBPT
                                     '
                                     ' Atualiza o código já existente.
                                     '
-                                    If rsNCM_ESTADUAL.State = ObjectStateEnum.adStateOpen Then rsNCM_ESTADUAL.Close()
+                                    If rsEstadual.State = ObjectStateEnum.adStateOpen Then rsEstadual.Close()
                                     ' Finds which of this state's branches already hold this code,
                                     ' UF and EX. The IN list is never empty, because states
                                     ' without active branches were skipped earlier. A non-numeric
@@ -348,16 +342,16 @@ Public Class frm_Importar_IBPT
                                            "AND NR_EX = '{2}' " &
                                            "AND CD_FILIAL IN ({3})",
                                         Texto_Sql(Trim(dados(0))), Texto_Sql(uf), IIf(IsNumeric(Trim(dados(1))), Trim(dados(1)), 0), String.Join(",", empresasFiliaisClone.Keys))
-                                    rsNCM_ESTADUAL.Open(Comando, , CursorTypeEnum.adOpenDynamic, LockTypeEnum.adLockPessimistic)
-                                    Dim empresasFiliais_ As New Dictionary(Of Integer, Integer)
-                                    While Not rsNCM_ESTADUAL.EOF
+                                    rsEstadual.Open(Comando, , CursorTypeEnum.adOpenDynamic, LockTypeEnum.adLockPessimistic)
+                                    Dim filiaisExistentes As New Dictionary(Of Integer, Integer)
+                                    While Not rsEstadual.EOF
                                         ' The DISTINCT is over the pair, so the same filial can
                                         ' come back under two empresas. Only the first pair for
                                         ' each filial is kept.
-                                        If Not empresasFiliais_.ContainsKey(CInt(rsNCM_ESTADUAL.Fields("CD_FILIAL").Value)) Then
-                                            empresasFiliais_.Add(CInt(rsNCM_ESTADUAL.Fields("CD_FILIAL").Value), CInt(rsNCM_ESTADUAL.Fields("CD_EMPRESA").Value))
+                                        If Not filiaisExistentes.ContainsKey(CInt(rsEstadual.Fields("CD_FILIAL").Value)) Then
+                                            filiaisExistentes.Add(CInt(rsEstadual.Fields("CD_FILIAL").Value), CInt(rsEstadual.Fields("CD_EMPRESA").Value))
                                         End If
-                                        rsNCM_ESTADUAL.MoveNext()
+                                        rsEstadual.MoveNext()
                                     End While
                                     ' With the "dmy" setting, the date text is written exactly as
                                     ' read. Otherwise it is parsed with CDate under the current
@@ -372,10 +366,10 @@ Public Class frm_Importar_IBPT
                                     '
                                     ' Atualiza o código já existente.
                                     '
-                                    If empresasFiliais_.Count > 0 Then
+                                    If filiaisExistentes.Count > 0 Then
                                         Dim updateNBSEstadual As New StringBuilder
                                         updateNBSEstadual.Append("UPDATE TBL_MATERIAIS_NBS_ESTADO SET ")
-                                        updateNBSEstadual.Append($"CD_NBS = {rsNCM.Fields("CD_NBS").Value}, ")
+                                        updateNBSEstadual.Append($"CD_NBS = {rsNBS.Fields("CD_NBS").Value}, ")
                                         updateNBSEstadual.Append($"AL_NACIONAL_FEDERAL = '{Texto_Sql(Trim(dados(4)))}', ")
                                         updateNBSEstadual.Append($"AL_IMPORTADOS_FEDERAL = '{Texto_Sql(Trim(dados(5)))}', ")
                                         updateNBSEstadual.Append($"AL_ESTADUAL = '{Texto_Sql(Trim(dados(6)))}', ")
@@ -388,7 +382,7 @@ Public Class frm_Importar_IBPT
                                         updateNBSEstadual.Append($"WHERE NR_NBS = '{Texto_Sql(Trim(dados(0)))}' " &
                                                                  $"AND DS_UF = '{Texto_Sql(uf)}' " &
                                                                  $"AND NR_EX = {IIf(IsNumeric(Trim(dados(1))), Trim(dados(1)), 0)} " &
-                                                                 $"AND CD_FILIAL IN ({String.Join(",", empresasFiliais_.Keys)})")
+                                                                 $"AND CD_FILIAL IN ({String.Join(",", filiaisExistentes.Keys)})")
 
                                         CnBanco.Execute(updateNBSEstadual.ToString)
                                         ' One update counts as one record however many branches it
@@ -396,13 +390,13 @@ Public Class frm_Importar_IBPT
                                         ' removed from the copy by CD_FILIAL, the key the update
                                         ' used, so a branch stored under a different CD_EMPRESA
                                         ' receives no insert as well.
-                                        registrosAtualizadosNCM += 1
+                                        registrosAtualizados += 1
                                         '
                                         ' remove as empresas que necessitam de atualização
                                         ' para que o programa insira o registro faltante na
                                         ' próxima inserção
                                         '
-                                        empresasFiliaisClone = empresasFiliaisClone.Where(Function(f) Not empresasFiliais_.ContainsKey(f.Key)).ToDictionary(Function(f) f.Key, Function(v) v.Value)
+                                        empresasFiliaisClone = empresasFiliaisClone.Where(Function(f) Not filiaisExistentes.ContainsKey(f.Key)).ToDictionary(Function(f) f.Key, Function(v) v.Value)
 
                                     End If
                                     '
@@ -413,11 +407,11 @@ Public Class frm_Importar_IBPT
                                         ' which counts as a single new record.
                                         Dim values As New List(Of String)
                                         For Each kv As KeyValuePair(Of Integer, Integer) In empresasFiliaisClone
-                                            values.Add($"({kv.Value}, {kv.Key}, {rsNCM.Fields("CD_NBS").Value}, '{Texto_Sql(uf)}', '{Texto_Sql(Trim(dados(0)))}', '{Texto_Sql(Trim(dados(4)))}', '{Texto_Sql(Trim(dados(5)))}', '{Texto_Sql(Trim(dados(6)))}', '{Texto_Sql(Trim(dados(7)))}', '{Texto_Sql(Trim(dtInicio))}' , '{Texto_Sql(Trim(dtFim))}', '{Texto_Sql(Trim(dados(10)))}', '{Texto_Sql(Trim(dados(11)))}', '{Texto_Sql(Trim(dados(12)))}', {IIf(IsNumeric(Trim(dados(1))), Trim(dados(1)), 0)})")
+                                            values.Add($"({kv.Value}, {kv.Key}, {rsNBS.Fields("CD_NBS").Value}, '{Texto_Sql(uf)}', '{Texto_Sql(Trim(dados(0)))}', '{Texto_Sql(Trim(dados(4)))}', '{Texto_Sql(Trim(dados(5)))}', '{Texto_Sql(Trim(dados(6)))}', '{Texto_Sql(Trim(dados(7)))}', '{Texto_Sql(Trim(dtInicio))}' , '{Texto_Sql(Trim(dtFim))}', '{Texto_Sql(Trim(dados(10)))}', '{Texto_Sql(Trim(dados(11)))}', '{Texto_Sql(Trim(dados(12)))}', {IIf(IsNumeric(Trim(dados(1))), Trim(dados(1)), 0)})")
                                         Next
 
                                         CnBanco.Execute(String.Format("INSERT INTO dbo.TBL_MATERIAIS_NBS_ESTADO (CD_EMPRESA,CD_FILIAL,CD_NBS,DS_UF,NR_NBS,AL_NACIONAL_FEDERAL,AL_IMPORTADOS_FEDERAL,AL_ESTADUAL,AL_MUNICIPAL,DT_INICIO,DT_FIM,DS_CHAVE,DS_VERSAO,DS_FONTE,NR_EX) VALUES {0}", String.Join(",", values)))
-                                        registrosCadastradosNCM += 1
+                                        registrosCadastrados += 1
                                     End If
 
                                 Else
@@ -464,7 +458,7 @@ Public Class frm_Importar_IBPT
                                     ' Insere um registro que não existe no banco de dados.
                                     '
                                     CnBanco.Execute(String.Format("INSERT INTO dbo.TBL_MATERIAIS_NBS_ESTADO (CD_EMPRESA,CD_FILIAL,CD_NBS,DS_UF,NR_NBS,AL_NACIONAL_FEDERAL,AL_IMPORTADOS_FEDERAL,AL_ESTADUAL,AL_MUNICIPAL,DT_INICIO,DT_FIM,DS_CHAVE,DS_VERSAO,DS_FONTE,NR_EX) VALUES {0}", String.Join(",", values)))
-                                    registrosCadastradosNCM += 1
+                                    registrosCadastrados += 1
                                 End If
                             End With
 
@@ -472,7 +466,7 @@ Public Class frm_Importar_IBPT
                             '
                             ' Trata o código para NCM
                             '
-                            With rsNCM_AUX
+                            With rsNCM
                                 ' The recordset is reused for every line, and ADO refuses to open
                                 ' a recordset that is already open. Only CD_NCM is read from it
                                 ' below.
@@ -486,7 +480,7 @@ Public Class frm_Importar_IBPT
                                     '
                                     ' Atualiza o código já existente.
                                     '
-                                    If rsNCM_ESTADUAL.State = ObjectStateEnum.adStateOpen Then rsNCM_ESTADUAL.Close()
+                                    If rsEstadual.State = ObjectStateEnum.adStateOpen Then rsEstadual.Close()
                                     ' Finds which of this state's branches already hold this code,
                                     ' UF and EX. The IN list is never empty, because states
                                     ' without active branches were skipped earlier. A non-numeric
@@ -500,16 +494,16 @@ Public Class frm_Importar_IBPT
                                            "AND NR_EX = '{2}' " &
                                            "AND CD_FILIAL IN ({3})",
                                         Texto_Sql(Trim(dados(0))), Texto_Sql(uf), IIf(IsNumeric(Trim(dados(1))), Trim(dados(1)), 0), String.Join(",", empresasFiliaisClone.Keys))
-                                    rsNCM_ESTADUAL.Open(Comando, , CursorTypeEnum.adOpenDynamic, LockTypeEnum.adLockPessimistic)
-                                    Dim empresasFiliais_ As New Dictionary(Of Integer, Integer)
-                                    While Not rsNCM_ESTADUAL.EOF
+                                    rsEstadual.Open(Comando, , CursorTypeEnum.adOpenDynamic, LockTypeEnum.adLockPessimistic)
+                                    Dim filiaisExistentes As New Dictionary(Of Integer, Integer)
+                                    While Not rsEstadual.EOF
                                         ' The DISTINCT is over the pair, so the same filial can
                                         ' come back under two empresas. Only the first pair for
                                         ' each filial is kept.
-                                        If Not empresasFiliais_.ContainsKey(CInt(rsNCM_ESTADUAL.Fields("CD_FILIAL").Value)) Then
-                                            empresasFiliais_.Add(CInt(rsNCM_ESTADUAL.Fields("CD_FILIAL").Value), CInt(rsNCM_ESTADUAL.Fields("CD_EMPRESA").Value))
+                                        If Not filiaisExistentes.ContainsKey(CInt(rsEstadual.Fields("CD_FILIAL").Value)) Then
+                                            filiaisExistentes.Add(CInt(rsEstadual.Fields("CD_FILIAL").Value), CInt(rsEstadual.Fields("CD_EMPRESA").Value))
                                         End If
-                                        rsNCM_ESTADUAL.MoveNext()
+                                        rsEstadual.MoveNext()
                                     End While
                                     ' With the "dmy" setting, the date text is written exactly as
                                     ' read. Otherwise it is parsed with CDate under the current
@@ -524,10 +518,10 @@ Public Class frm_Importar_IBPT
                                     '
                                     ' Atualiza o código já existente.
                                     '
-                                    If empresasFiliais_.Count > 0 Then
+                                    If filiaisExistentes.Count > 0 Then
                                         Dim updateNCMEstadual As New StringBuilder
                                         updateNCMEstadual.Append("UPDATE TBL_MATERIAIS_NCM_ESTADO SET ")
-                                        updateNCMEstadual.Append($"CD_NCM = {rsNCM_AUX.Fields("CD_NCM").Value}, ")
+                                        updateNCMEstadual.Append($"CD_NCM = {rsNCM.Fields("CD_NCM").Value}, ")
                                         updateNCMEstadual.Append($"AL_NACIONAL_FEDERAL = '{Texto_Sql(Trim(dados(4)))}', ")
                                         updateNCMEstadual.Append($"AL_IMPORTADOS_FEDERAL = '{Texto_Sql(Trim(dados(5)))}', ")
                                         updateNCMEstadual.Append($"AL_ESTADUAL = '{Texto_Sql(Trim(dados(6)))}', ")
@@ -540,7 +534,7 @@ Public Class frm_Importar_IBPT
                                         updateNCMEstadual.Append($"WHERE NR_NCM = '{Texto_Sql(Trim(dados(0)))}' " &
                                                                  $"AND DS_UF = '{Texto_Sql(uf)}' " &
                                                                  $"AND NR_EX = {IIf(IsNumeric(Trim(dados(1))), Trim(dados(1)), 0)} " &
-                                                                 $"AND CD_FILIAL IN ({String.Join(",", empresasFiliais_.Keys)})")
+                                                                 $"AND CD_FILIAL IN ({String.Join(",", filiaisExistentes.Keys)})")
 
                                         CnBanco.Execute(updateNCMEstadual.ToString)
                                         ' One update counts as one record however many branches it
@@ -548,13 +542,13 @@ Public Class frm_Importar_IBPT
                                         ' removed from the copy by CD_FILIAL, the key the update
                                         ' used, so a branch stored under a different CD_EMPRESA
                                         ' receives no insert as well.
-                                        registrosAtualizadosNCM += 1
+                                        registrosAtualizados += 1
                                         '
                                         ' remove as empresas que necessitam de atualização
                                         ' para que o programa insira o registro faltante na
                                         ' próxima inserção
                                         '
-                                        empresasFiliaisClone = empresasFiliaisClone.Where(Function(f) Not empresasFiliais_.ContainsKey(f.Key)).ToDictionary(Function(f) f.Key, Function(v) v.Value)
+                                        empresasFiliaisClone = empresasFiliaisClone.Where(Function(f) Not filiaisExistentes.ContainsKey(f.Key)).ToDictionary(Function(f) f.Key, Function(v) v.Value)
 
                                     End If
                                     '
@@ -565,11 +559,11 @@ Public Class frm_Importar_IBPT
                                         ' which counts as a single new record.
                                         Dim values As New List(Of String)
                                         For Each kv As KeyValuePair(Of Integer, Integer) In empresasFiliaisClone
-                                            values.Add($"({kv.Value}, {kv.Key}, {rsNCM_AUX.Fields("CD_NCM").Value}, '{Texto_Sql(uf)}', '{Texto_Sql(Trim(dados(0)))}', '{Texto_Sql(Trim(dados(4)))}', '{Texto_Sql(Trim(dados(5)))}', '{Texto_Sql(Trim(dados(6)))}', '{Texto_Sql(Trim(dados(7)))}', '{Texto_Sql(Trim(dtInicio))}' , '{Texto_Sql(Trim(dtFim))}', '{Texto_Sql(Trim(dados(10)))}', '{Texto_Sql(Trim(dados(11)))}', '{Texto_Sql(Trim(dados(12)))}', {IIf(IsNumeric(Trim(dados(1))), Trim(dados(1)), 0)})")
+                                            values.Add($"({kv.Value}, {kv.Key}, {rsNCM.Fields("CD_NCM").Value}, '{Texto_Sql(uf)}', '{Texto_Sql(Trim(dados(0)))}', '{Texto_Sql(Trim(dados(4)))}', '{Texto_Sql(Trim(dados(5)))}', '{Texto_Sql(Trim(dados(6)))}', '{Texto_Sql(Trim(dados(7)))}', '{Texto_Sql(Trim(dtInicio))}' , '{Texto_Sql(Trim(dtFim))}', '{Texto_Sql(Trim(dados(10)))}', '{Texto_Sql(Trim(dados(11)))}', '{Texto_Sql(Trim(dados(12)))}', {IIf(IsNumeric(Trim(dados(1))), Trim(dados(1)), 0)})")
                                         Next
 
                                         CnBanco.Execute(String.Format("INSERT INTO dbo.TBL_MATERIAIS_NCM_ESTADO (CD_EMPRESA,CD_FILIAL,CD_NCM,DS_UF,NR_NCM,AL_NACIONAL_FEDERAL,AL_IMPORTADOS_FEDERAL,AL_ESTADUAL,AL_MUNICIPAL,DT_INICIO,DT_FIM,DS_CHAVE,DS_VERSAO,DS_FONTE,NR_EX) VALUES {0}", String.Join(",", values)))
-                                        registrosCadastradosNCM += 1
+                                        registrosCadastrados += 1
                                     End If
 
                                 Else
@@ -618,7 +612,7 @@ Public Class frm_Importar_IBPT
                                     ' Insere um registro que não existe no banco de dados.
                                     '
                                     CnBanco.Execute(String.Format("INSERT INTO dbo.TBL_MATERIAIS_NCM_ESTADO (CD_EMPRESA,CD_FILIAL,CD_NCM,DS_UF,NR_NCM,AL_NACIONAL_FEDERAL,AL_IMPORTADOS_FEDERAL,AL_ESTADUAL,AL_MUNICIPAL,DT_INICIO,DT_FIM,DS_CHAVE,DS_VERSAO,DS_FONTE,NR_EX) VALUES {0}", String.Join(",", values)))
-                                    registrosCadastradosNCM += 1
+                                    registrosCadastrados += 1
                                 End If
                             End With
                     End Select
@@ -632,8 +626,8 @@ Public Class frm_Importar_IBPT
             TreeView.Nodes.Add($"Tempo decorrido: {cronometro.Elapsed.Minutes} minuto{IIf(cronometro.Elapsed.Minutes >= 2, "s", "")} e {cronometro.Elapsed.Seconds} segundo{IIf(cronometro.Elapsed.Seconds >= 2, "s", "")}")
             ' These counters count CSV lines, not database rows. One line applied to five branches
             ' adds 1.
-            noPrincipal = TreeView.Nodes.Add($"Foram inseridos {registrosCadastradosNCM} novos registros.")
-            noPrincipal = TreeView.Nodes.Add($"Foram atualizados {registrosAtualizadosNCM} registros.")
+            noPrincipal = TreeView.Nodes.Add($"Foram inseridos {registrosCadastrados} novos registros.")
+            noPrincipal = TreeView.Nodes.Add($"Foram atualizados {registrosAtualizados} registros.")
             ' Lists every UF read from file names, including states that had no active branches.
             noPrincipal = TreeView.Nodes.Add($"Estados atualizados: {String.Join(",", estados)}")
             noPrincipal = TreeView.Nodes.Add("Operação Concluída com Sucesso.")
