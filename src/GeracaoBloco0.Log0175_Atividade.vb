@@ -9,15 +9,15 @@ Imports System.Data.SqlClient
 
 Partial Public Class GeracaoBloco0
 
-    Private Function RetornarListaLogBloco175(sqlPesquisaProdutos As String) As List(Of ParticipanteBloco175Log)
-        Return RepositorioBaseEmpresarial.ObterInstancia.BuscarTodosPorQuery(Of ParticipanteBloco175Log)(RetornarSqlPesquisaBloco175(sqlPesquisaProdutos))
+    Private Function RetornarListaLogBloco175(sqlPesquisaParticipantes As String) As List(Of ParticipanteBloco175Log)
+        Return RepositorioBaseEmpresarial.ObterInstancia.BuscarTodosPorQuery(Of ParticipanteBloco175Log)(RetornarSqlPesquisaBloco175(sqlPesquisaParticipantes))
     End Function
 
     ''' <summary>
     ''' Returns one row per partner and changed field, with changes inside the search period only.
     ''' Rows come sorted by partner code, so all changes for one partner are next to each other.
     ''' </summary>
-    Private Function RetornarSqlPesquisaBloco175(sqlPesquisaProdutos As String) As String
+    Private Function RetornarSqlPesquisaBloco175(sqlPesquisaParticipantes As String) As String
 
         Dim sqlPesquisa As New StringBuilder
 
@@ -29,7 +29,7 @@ Partial Public Class GeracaoBloco0
         sqlPesquisa.AppendLine("FROM DBO.TBL_LOG ")
         ' The caller's query is used as a derived table and must return a CD_ENTIDADE column,
         ' because the join and the GROUP BY both use it.
-        sqlPesquisa.AppendLine(String.Format("inner join ({0}) cliente", sqlPesquisaProdutos))
+        sqlPesquisa.AppendLine(String.Format("inner join ({0}) cliente", sqlPesquisaParticipantes))
         sqlPesquisa.AppendLine("            on cliente.CD_ENTIDADE = CD_CHAVE_TABELA")
         sqlPesquisa.AppendLine("WHERE (DS_TABELA = 'TBL_ENTIDADES') AND ")
         sqlPesquisa.AppendLine("	  (DS_CAMPO = 'txt_Entidade' OR ")

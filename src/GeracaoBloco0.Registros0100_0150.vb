@@ -148,10 +148,10 @@ Partial Public Class GeracaoBloco0
                     ProgressBar.Visible = True
                     ProgressBar.Value = 0
                     ProgressBar.Maximum = TbExportarParticipantes.RecordCount
-                    Dim ln As Long = 0
+                    Dim codigoEntidade As Long = 0
                     While Not TbExportarParticipantes.EOF
 
-                        ln = TbExportarParticipantes.Fields("CD_ENTIDADE").Value
+                        codigoEntidade = TbExportarParticipantes.Fields("CD_ENTIDADE").Value
 
                         ' Strips dots, hyphens and slashes from the tax ID. For example,
                         ' "12.345.678/0001-90" becomes "12345678000190".
@@ -198,7 +198,7 @@ Partial Public Class GeracaoBloco0
                         TextSped.Append("|")
                         TextSped.Append("0150")
                         TextSped.Append("|")
-                        TextSped.Append(ln)
+                        TextSped.Append(codigoEntidade)
                         TextSped.Append("|")
 
                         ' Runs of spaces are collapsed and pipes removed before accents are
@@ -207,7 +207,7 @@ Partial Public Class GeracaoBloco0
                         dsEntidade = Regex.Replace(TbExportarParticipantes.Fields("DS_ENTIDADE").Value, " +", " ")
                         dsEntidade = dsEntidade.Replace("|", "")
                         dsEntidade = RemoveAcentosECaracteresEspeciais(dsEntidade)
-                        descricaoEntidade150 = CStr(ln)
+                        descricaoEntidade150 = CStr(codigoEntidade)
                         TextSped.Append(dsEntidade)
                         TextSped.Append("|")
                         TextSped.Append(TbExportarParticipantes.Fields("CD_PAIS_BACEN").Value)
@@ -283,7 +283,7 @@ Partial Public Class GeracaoBloco0
 
                         ' The 0175 records for this participant must follow its 0150 line
                         ' directly, before the next participant is written.
-                        GerarRegistros0175(lista175Log.FindAll(Function(p As ParticipanteBloco175Log) p.CdEntidade = ln))
+                        GerarRegistros0175(lista175Log.FindAll(Function(p As ParticipanteBloco175Log) p.CdEntidade = codigoEntidade))
 
                         ProgressBar.Value += 1
                         ' Counts 0150 lines written by this instance. It is never reset here, so

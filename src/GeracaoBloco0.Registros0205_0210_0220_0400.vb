@@ -154,7 +154,7 @@ Partial Public Class GeracaoBloco0
         Return Builder.ToString
     End Function
 
-    Private Function GerarLinhasBloco210(ByRef produtos As List(Of ProdutoBloco210), utilizarCodigoIdentificaco As Boolean)
+    Private Function GerarLinhasBloco210(ByRef produtos As List(Of ProdutoBloco210), utilizarCodigoIdentificacao As Boolean)
 
         Dim Builder = New StringBuilder
 
@@ -169,7 +169,7 @@ Partial Public Class GeracaoBloco0
             Builder.Append("|") ' Separador 1
 
             ' The flag picks which code identifies the component item.
-            Builder.Append(If(utilizarCodigoIdentificaco, produto.CodigoIdentificacao, produto.CodigoProduto)) ' Codigo do Item de Composição
+            Builder.Append(If(utilizarCodigoIdentificacao, produto.CodigoIdentificacao, produto.CodigoProduto)) ' Codigo do Item de Composição
 
             Builder.Append("|") ' Separador 2
 
